@@ -39,7 +39,7 @@ Public Class Form1
             strOrig = CriaMD5(sRtfString)
 
             Dim privateKey As String
-            privateKey = "<RSAKeyValue>PRIVATE_KEY_PLACEHOLDER</RSAKeyValue>"
+            privateKey = "<RSAKeyValue><Modulus>jp2vCNWDukPI4H6UMxAWS34NcSEozpcNwrC53jXnHWgHx3QHkveNgsdMzbo2M/k2leUFZAAQWVo1M8corqn3MAFgRNRxfToO1MrKYFkaMPFoGSHzOpvl+mjA15HUPxUIULjsA5CZfqgdz+DcEnsgCy+mt8aViI7PMZWh/xj0+2U=</Modulus><Exponent>AQAB</Exponent><P>3mzrVJLJXq9CfO/sWkq70zvn20JE3Si0FZkdVPb6hFoJlORhr5AscJsNA9hg+iwYc4fPRshOZpBcIgrJhKGFOw==</P><Q>pCS5QW5Wy8Dw5O0Qb1CcElDrY/ZMtwAoY8FarekyVFsY/+1UxV9hLw7bx5F2rUGVtYuPO4R5flGaWZL9JsL33w==</Q><DP>YAiW8sUNvJvfESJl4fYyclmDGd/a68IPPuQFDhI0x8A4MtkIdEzDYzsOu4JJHLq9M+SHUgBaGV5q6SfPKjyy0Q==</DP><DQ>JOmlR5OarUN8aN7u/Tlxf6T26onvApBkhNpsnAN/L/00iAlFMQWcA0siHaUWvSuskSELWuUVtVSAk3g8ucTKnQ==</DQ><InverseQ>a7w5JZLq8Sgzoq/yD3n/DHNl9C0YwMH8Ieyq/74mIZCK2hmou2LXYfh7//3581TF7cgV+D3cCVHM5nfidxXImQ==</InverseQ><D>bwZ62Vm/byaOH5brMMV5VdQQCt5RsmMOJ18Fk+RKxC3UwIWnz9ZAqGsXc6FfyR5eTFs60xrpn2YGvQRyu2c+M0gs+7sgJpKeX/IbvMJdcgM09TcJMcYAiGlzPTlA8WFdMDKS9yxuJGL8OA4OG5Xq6VjRJVFvge3H7ZbXakaBkpE=</D></RSAKeyValue>"
 
             Dim ByteSourceText As Byte()
 
