@@ -20,7 +20,7 @@ Public Class Form1
     Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
         Try
-            Arquivo = Command()
+            Arquivo = Command().Trim(""""c)
             ProcessaRTF()
         Catch ex As Exception
             MsgBox("Erro na geração do Arquivo (Load)", MsgBoxStyle.Critical)
@@ -69,7 +69,7 @@ Public Class Form1
     Private Function CriaMD5(ByVal texto As String) As String
         Dim btyTexto As Byte()
 
-        btyTexto = System.Text.Encoding.ASCII.GetBytes(texto)
+        btyTexto = System.Text.Encoding.UTF8.GetBytes(texto)
 
         Dim MD5 As New System.Security.Cryptography.MD5CryptoServiceProvider
         btyRes = MD5.ComputeHash(btyTexto)
@@ -86,9 +86,12 @@ Public Class Form1
         linha = "EAD" + MD5EAD
 
         escritor = File.AppendText(Arquivo)
-        escritor.WriteLine(linha)
-        escritor.Flush()
-        escritor.Close()
+        Try
+            escritor.WriteLine(linha)
+            escritor.Flush()
+        Finally
+            escritor.Close()
+        End Try
 
     End Sub
 

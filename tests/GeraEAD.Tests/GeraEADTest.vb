@@ -5,7 +5,7 @@ Public Class GeraEADTest
     <Fact>
     Public Sub AssinaArquivoComLinhaEAD()
         Dim texto As String = "linha um" & vbLf & "linha dois" & vbLf
-        Dim arquivo As String = Path.GetTempFileName()
+        Dim arquivo As String = Path.Combine(Path.GetTempPath(), "arquivo " & Guid.NewGuid().ToString() & ".txt")
         File.WriteAllText(arquivo, texto)
         Dim exe As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "GeraEAD.exe")
         Using p As Process = Process.Start(New ProcessStartInfo("mono", """" & exe & """ """ & arquivo & """") With {.UseShellExecute = False})
@@ -24,7 +24,7 @@ Public Class GeraEADTest
         Next
         Dim rsa As New RSACryptoServiceProvider
         rsa.FromXmlString(PublicKey)
-        Dim hash As Byte() = MD5.Create().ComputeHash(Encoding.ASCII.GetBytes(texto))
+        Dim hash As Byte() = MD5.Create().ComputeHash(Encoding.UTF8.GetBytes(texto))
         Assert.True(rsa.VerifyHash(hash, CryptoConfig.MapNameToOID("MD5"), assinatura))
     End Sub
 
